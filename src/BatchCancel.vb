@@ -217,3 +217,14 @@ Public Class PLANTADDRESS
     Public Phone As String = ""
     Public email As String = ""
 End Class
+
+''' <summary>
+''' The plant's UPS account, read from XCARRIER_SUPPLIER_CARRIER. Fields start as empty strings, like
+''' PLANTADDRESS's.
+''' </summary>
+Public Class Accounts
+    Public UPSAccount As String = ""
+    Public UPSUserid As String = ""
+    Public UPSPassword As String = ""
+    Public UPSURL As String = ""
+End Class

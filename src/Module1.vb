@@ -21,10 +21,17 @@ Module Module1
 
         End Try
 
+        notify = New NotifyIcon()
+        notify.Icon = SystemIcons.Application
+        contextmenu.MenuItems.Add("Exit", AddressOf Menu_OnExit)
+        notify.ContextMenu = contextmenu
+        notify.Visible = True
+
         ' Runs until the process ends, rescanning INBOX on each pass. An exception ends the
         ' current pass early, so the failing file and any files after it are read again on the
         ' next pass.
         While (True)
+            Application.DoEvents()
             Dim doc As XmlDocument = New XmlDocument
             Try
                 Dim getSize As String = ""
@@ -61,14 +68,14 @@ Module Module1
                         objBatch.statBatch()
                         ' The file is moved only after statBatch returns without throwing, so a
                         ' failed batch stays in INBOX.
-                        System.IO.File.Move(fi.FullName, di2.ToString & "\" & fi.Name)
+                        System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
                     ElseIf value.ToUpper = "CANCEL" Then
                         Dim objBatchCancel As BatchCancel = New BatchCancel
                         objBatchCancel.connectionstring = str
                         objBatchCancel.xml = doc
                         Console.WriteLine("Entered in Cancel method")
                         objBatchCancel.statBatchCancel()
-                        System.IO.File.Move(fi.FullName, di2.ToString & "\" & fi.Name)
+                        System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
                     End If
                 Next
 

@@ -406,7 +406,7 @@ Public Class UPS_Process
             ' and strAtt " ITEM: A1 BATCH: B2 X" give "XCARRIER_UPS_GIF_57_ ITEM_ A1 BATCH_ B2
             ' X_<Environment>.xml". On the non-supplier path strAtt is empty, which leaves a
             ' double underscore. A missing Environment setting adds nothing.
-            updateStatus += "<tname>" & XmlText("XCARRIER_UPS_GIF_" & d("ID").ToString & "_" & strAtt.Replace(":", "_") & "_" & Configuration.ConfigurationManager.AppSettings("Environment") & ".xml") & "</tname>"
+            updateStatus += "<tname>" & XmlText("XCARRIER_UPS_GIF_" & d("ID").ToString & "_" & strAtt.Replace(":", "_") & "_" & System.Configuration.ConfigurationManager.AppSettings("Environment") & ".xml") & "</tname>"
             updateStatus += "<isEncript></isEncript>"
             updateStatus += "<opt1>xmlns=""processRequest""</opt1>"
             updateStatus += "<opt3></opt3>"
@@ -422,7 +422,7 @@ Public Class UPS_Process
             updateStatus += "</soap:Envelope>"
             Try
                 Console.WriteLine("Just before request at ID " & d("ID").ToString & " and delivery number " & d("REQUESTNO").ToString)
-                Dim request As HttpWebRequest = WebRequest.Create("http://xcarrierv12p.selretec.example/ECSAPI/Service.asmx")
+                Dim request As HttpWebRequest = WebRequest.Create(shippingurl)
                 request.AllowAutoRedirect = False
                 request.Method = "POST"
                 request.ContentType = "text/xml"
@@ -801,7 +801,7 @@ Public Class UPS_Process
                             objSaveShipment.XMLForDcos = doc
                             Console.WriteLine("Before save call")
 
-                            objSaveShipment.save()
+                            objSaveShipment.SaveShipment()
 
                         Catch ex As Exception
                             Console.WriteLine("exception in Save objects" & ex.Message.ToString)

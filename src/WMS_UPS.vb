@@ -408,6 +408,7 @@ Public Class WMS_UPS
             shipFromStr += "</PWC>"
             shipFromStr += "</PWLabel>"
             xmlRequest += shipFromStr
+            xmlRequest += "<ECSReports>"
             xmlRequest += "<WalmartPackingSlipReport>"
             xmlRequest += "<WalmartPACKINGSLIP>"
             xmlRequest += "<ORDERBYCOMPANY></ORDERBYCOMPANY>"
@@ -681,18 +682,18 @@ Public Class WMS_UPS
 
                 End Try
 
-                ' The WHERE clause matches on batchno alone, so every XCARRIER_BATCH_SHIPMENTS row
-                ' sharing this batch number gets the same tracking number, freight and status. The
-                ' update also runs when status holds error text, which then writes an empty
-                ' tracking number and freight.
+                ' The WHERE clause matches on batchno and the row's ID, so each row keeps its own
+                ' tracking number, freight and status. The update also runs when status holds
+                ' error text, which then writes an empty tracking number and freight.
                 Using con As New SqlConnection(connectionstring)
                     Try
-                        Dim strupdate As String = "update XCARRIER_BATCH_SHIPMENTS set Tracking_No =@trackingno,Freight=@freight , status=@status  where batchno=@batchno  "
+                        Dim strupdate As String = "update XCARRIER_BATCH_SHIPMENTS set Tracking_No =@trackingno,Freight=@freight , status=@status  where batchno=@batchno and ID=@id "
                         Dim cmd As New SqlCommand(strupdate, con)
                         cmd.Parameters.AddWithValue("@trackingno", trackingNumber)
                         cmd.Parameters.AddWithValue("@freight", FreightCost)
                         cmd.Parameters.AddWithValue("@status", status)
                         cmd.Parameters.AddWithValue("@batchno", Convert.ToString(d("batchno")))
+                        cmd.Parameters.AddWithValue("@id", Convert.ToString(d("ID")))
                         con.Open()
                         cmd.ExecuteNonQuery()
                         con.Close()
