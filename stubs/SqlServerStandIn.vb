@@ -241,18 +241,20 @@ Public Class SqlServerStandIn
         End Try
     End Sub
 
-    ' Reads TYPE_INFO and the value of one RPC parameter, as SqlClient sends them.
+    ' Reads TYPE_INFO and the value of one RPC parameter of the types that AddWithValue sends:
+    ' int, bit, datetime, decimal, nvarchar (nvarchar(max) as PLP) and NULL.
     Private Shared Function ReadValue(ByVal r As BinaryReader) As Object
         Dim type As Byte = r.ReadByte()
         Select Case type
-            Case &H26, &H68, &H6D, &H6F, &H6E, &H24
+            Case &H26, &H68, &H6F
                 r.ReadByte()
                 Dim length As Integer = r.ReadByte()
                 If length = 0 Then Return DBNull.Value
-                Return FixedValue(type, r.ReadBytes(length))
-            Case &H30, &H32, &H34, &H38, &H7F, &H3B, &H3E, &H3D, &H3C
-                Dim sizes As New Dictionary(Of Byte, Integer) From {{&H30, 1}, {&H32, 1}, {&H34, 2}, {&H38, 4}, {&H7F, 8}, {&H3B, 4}, {&H3E, 8}, {&H3D, 8}, {&H3C, 8}}
-                Return FixedValue(type, r.ReadBytes(sizes(type)))
+                Dim b As Byte() = r.ReadBytes(length)
+                If type = &H6F Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
+                If length = 8 Then Return BitConverter.ToInt64(b, 0)
+                If length = 4 Then Return BitConverter.ToInt32(b, 0)
+                Return CInt(b(0))
             Case &H6A, &H6C
                 r.ReadByte()
                 r.ReadByte()
@@ -263,67 +265,27 @@ Public Class SqlServerStandIn
                 Dim magnitude(15) As Byte
                 Array.Copy(r.ReadBytes(length - 1), magnitude, length - 1)
                 Return New Decimal(BitConverter.ToInt32(magnitude, 0), BitConverter.ToInt32(magnitude, 4), BitConverter.ToInt32(magnitude, 8), sign = 0, scale)
-            Case &HE7, &HEF, &HA7, &HAF, &HA5, &HAD
+            Case &HE7
                 Dim maxLength As Integer = r.ReadUInt16()
-                If type <> &HA5 AndAlso type <> &HAD Then r.ReadBytes(5)
-                Dim data As Byte()
-                If maxLength = &HFFFF Then
-                    ' PLP: a total length, then chunks up to a zero-length one.
-                    If r.ReadUInt64() = &HFFFFFFFFFFFFFFFFUL Then Return DBNull.Value
-                    Dim chunks As New MemoryStream
-                    Do
-                        Dim chunk As Integer = r.ReadInt32()
-                        If chunk = 0 Then Exit Do
-                        chunks.Write(r.ReadBytes(chunk), 0, chunk)
-                    Loop
-                    data = chunks.ToArray()
-                Else
+                r.ReadBytes(5)
+                If maxLength < &HFFFF Then
                     Dim length As Integer = r.ReadUInt16()
                     If length = &HFFFF Then Return DBNull.Value
-                    data = r.ReadBytes(length)
+                    Return Encoding.Unicode.GetString(r.ReadBytes(length))
                 End If
-                Return TextValue(type, data)
-            Case &H63, &H23, &H22
-                r.ReadInt32()
-                If type <> &H22 Then r.ReadBytes(5)
-                Dim length As Integer = r.ReadInt32()
-                If length = -1 Then Return DBNull.Value
-                Return TextValue(type, r.ReadBytes(length))
+                ' PLP: a total length, then chunks up to a zero-length one.
+                If r.ReadUInt64() = &HFFFFFFFFFFFFFFFFUL Then Return DBNull.Value
+                Dim chunks As New MemoryStream
+                Do
+                    Dim chunk As Integer = r.ReadInt32()
+                    If chunk = 0 Then Exit Do
+                    chunks.Write(r.ReadBytes(chunk), 0, chunk)
+                Loop
+                Return Encoding.Unicode.GetString(chunks.ToArray())
             Case &H1F
                 Return DBNull.Value
         End Select
         Throw New NotSupportedException("TDS type " & type)
-    End Function
-
-    Private Shared Function TextValue(ByVal type As Byte, ByVal data As Byte()) As Object
-        Select Case type
-            Case &HE7, &HEF, &H63 : Return Encoding.Unicode.GetString(data)
-            Case &HA7, &HAF, &H23 : Return Encoding.GetEncoding(1252).GetString(data)
-        End Select
-        Return data
-    End Function
-
-    Private Shared Function FixedValue(ByVal type As Byte, ByVal b As Byte()) As Object
-        Select Case type
-            Case &H6D, &H3B, &H3E
-                If b.Length = 4 Then Return CDbl(BitConverter.ToSingle(b, 0))
-                Return BitConverter.ToDouble(b, 0)
-            Case &H6F, &H3D
-                If b.Length = 4 Then Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToUInt16(b, 0)).AddMinutes(BitConverter.ToUInt16(b, 2))
-                Return New DateTime(1900, 1, 1).AddDays(BitConverter.ToInt32(b, 0)).AddMilliseconds(Math.Round(BitConverter.ToUInt32(b, 4) * 10 / 3.0))
-            Case &H6E, &H3C
-                Return CDec(BitConverter.ToInt32(b, 0) * 4294967296L + BitConverter.ToUInt32(b, 4)) / 10000D
-            Case &H24
-                Return New Guid(b).ToString()
-            Case &H68, &H32
-                Return If(b(0) = 0, 0, 1)
-        End Select
-        Select Case b.Length
-            Case 1 : Return CInt(b(0))
-            Case 2 : Return CInt(BitConverter.ToInt16(b, 0))
-            Case 4 : Return BitConverter.ToInt32(b, 0)
-        End Select
-        Return BitConverter.ToInt64(b, 0)
     End Function
 
     ''' <summary>
@@ -354,15 +316,11 @@ Public Class SqlServerStandIn
         Return value
     End Function
 
-    ' Column kinds that the result sets carry: int, bigint, decimal, datetime, bit, float, nvarchar.
+    ' Column kinds that the result sets carry: int, bigint, decimal, datetime, bit, nvarchar.
     Private Shared Function KindOf(ByVal declared As String, ByVal rows As List(Of Object()), ByVal i As Integer) As String
         Dim d As String = If(declared, "").ToUpper
         Dim sample As Object = rows.Select(Function(row) row(i)).FirstOrDefault(Function(v) Not IsDBNull(v))
-        If d = "" AndAlso sample IsNot Nothing Then
-            If TypeOf sample Is Long OrElse TypeOf sample Is Integer Then d = "INT"
-            If TypeOf sample Is Double Then d = "FLOAT"
-            If TypeOf sample Is String Then d = "TEXT"
-        End If
+        If d = "" AndAlso TypeOf sample Is String Then d = "TEXT"
         If d.Contains("INT") Then
             If rows.Any(Function(row) TypeOf row(i) Is Long AndAlso Math.Abs(CLng(row(i))) > Integer.MaxValue) Then Return "bigint"
             Return "int"
@@ -370,7 +328,6 @@ Public Class SqlServerStandIn
         If d.Contains("DEC") OrElse d.Contains("NUM") OrElse d.Contains("MONEY") Then Return "decimal"
         If d.Contains("DATE") OrElse d.Contains("TIME") Then Return "datetime"
         If d = "BIT" OrElse d.StartsWith("BOOL") Then Return "bit"
-        If d.Contains("REAL") OrElse d.Contains("FLOA") OrElse d.Contains("DOUB") Then Return "float"
         If d = "" Then Return "int"
         Return "nvarchar"
     End Function
@@ -418,7 +375,6 @@ Public Class SqlServerStandIn
             Case "decimal" : w.Write(New Byte() {&H6A, 17, 38, scale})
             Case "datetime" : w.Write(New Byte() {&H6F, 8})
             Case "bit" : w.Write(New Byte() {&H68, 1})
-            Case "float" : w.Write(New Byte() {&H6D, 8})
             Case "nvarchar"
                 w.Write(New Byte() {&HE7, &HFF, &HFF})
                 w.Write(Collation)
@@ -435,7 +391,6 @@ Public Class SqlServerStandIn
                 Select Case kind
                     Case "int" : bytes = BitConverter.GetBytes(Convert.ToInt32(value))
                     Case "bigint" : bytes = BitConverter.GetBytes(Convert.ToInt64(value))
-                    Case "float" : bytes = BitConverter.GetBytes(Convert.ToDouble(value, Invariant))
                     Case "bit" : bytes = New Byte() {CByte(If(Convert.ToBoolean(value), 1, 0))}
                     Case "decimal"
                         Dim number As Decimal = Math.Round(Convert.ToDecimal(value, Invariant), scale)
