@@ -105,7 +105,9 @@ Public Class Batch
                 ds = ds1
             End Using
 
-            Dim SHIPDATE As String = ds.Tables(0).Rows(0).Item("SHIPDATE")
+            ' The first row's ship date serves the whole batch; with no rows or no date it is "".
+            Dim SHIPDATE As String = ""
+            If ds.Tables(0).Rows.Count > 0 AndAlso Not IsDBNull(ds.Tables(0).Rows(0).Item("SHIPDATE")) Then SHIPDATE = ds.Tables(0).Rows(0).Item("SHIPDATE")
             ' Every parcel of the batch gets the same processing time.
             Dim SHIPTIME As String = Now.ToString("HH:mm:ss")
             ReDim t(ds.Tables(0).Rows.Count - 1)
@@ -189,6 +191,9 @@ Public Class Batch
             Next
 
         Catch ex As Exception
+            ' As in BatchCancel, a failure outside the per-parcel Try is thrown on, so the caller
+            ' leaves the file in INBOX.
+            Throw
         End Try
     End Sub
 

@@ -115,10 +115,10 @@ Public Class BatchCancel
                 ds = ds1
             End Using
 
-            Dim SHIPDATE As String = ds.Tables(0).Rows(0).Item("SHIPDATE")
             ReDim Preserve t(ds.Tables(0).Rows.Count)
 
             If ds.Tables(0).Rows.Count > 0 Then
+                Dim SHIPDATE As String = ds.Tables(0).Rows(0).Item("SHIPDATE").ToString
                 For c As Integer = 0 To ds.Tables(0).Rows.Count - 1
 
                     ' Any failure is caught per parcel, so one bad parcel does not stop the rest
@@ -196,6 +196,9 @@ Public Class BatchCancel
             End If
 
         Catch ex As Exception
+            ' A failure outside the per-parcel Try, such as the database being unreachable, is
+            ' thrown on, so the caller leaves the file in INBOX.
+            Throw
         End Try
     End Sub
 

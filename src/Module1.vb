@@ -13,12 +13,12 @@ Module Module1
 
     Sub Main(ByVal args() As String)
         Try
-            ' If the connection string cannot be read, str stays empty and is still passed to each
-            ' batch.
+            ' If the connection string cannot be read, this is printed and str stays empty. Each
+            ' batch then fails to connect, and its file stays in INBOX.
             str = System.Configuration.ConfigurationManager.ConnectionStrings("xCarrierConnectionString").ConnectionString
 
         Catch ex As Exception
-
+            Console.WriteLine("Error in reading connection string " & ex.Message.ToString)
         End Try
 
         notify = New NotifyIcon()
@@ -27,9 +27,9 @@ Module Module1
         notify.ContextMenu = contextmenu
         notify.Visible = True
 
-        ' Runs until the process ends, rescanning INBOX on each pass. An exception ends the
-        ' current pass early, so the failing file and any files after it are read again on the
-        ' next pass.
+        ' Runs until the process ends, rescanning INBOX on each pass. An exception in one file
+        ' leaves that file in INBOX, to be read again on the next pass, and the files after it
+        ' are still read.
         While (True)
             Application.DoEvents()
             Dim doc As XmlDocument = New XmlDocument
@@ -40,43 +40,47 @@ Module Module1
 
                 ' Iterate through all the .xml file types
                 For Each fi As IO.FileInfo In di.GetFiles("*.xml")
-                    ' Rounds to the nearest KB, so 1536 bytes shows as 2.
-                    getSize = Math.Round(fi.Length / 1024).ToString
-                    Console.WriteLine("File Name: {0}", fi.Name)
-                    Console.WriteLine("File Full Name: {0}", fi.FullName)
-                    Console.WriteLine("File Size (KB): {0}", getSize)
-                    Console.WriteLine("File Extension: {0}", fi.Extension)
-                    Console.WriteLine("Last Accessed: {0}", fi.LastAccessTime)
-                    Console.WriteLine("Read Only: {0}", False.ToString)
+                    Try
+                        ' Rounds to the nearest KB, so 1536 bytes shows as 2.
+                        getSize = Math.Round(fi.Length / 1024).ToString
+                        Console.WriteLine("File Name: {0}", fi.Name)
+                        Console.WriteLine("File Full Name: {0}", fi.FullName)
+                        Console.WriteLine("File Size (KB): {0}", getSize)
+                        Console.WriteLine("File Extension: {0}", fi.Extension)
+                        Console.WriteLine("Last Accessed: {0}", fi.LastAccessTime)
+                        Console.WriteLine("Read Only: {0}", False.ToString)
 
-                    doc.Load(fi.FullName)
-                    Dim node As XmlNodeList = doc.GetElementsByTagName("OPERATION")
-                    ' Only the first OPERATION element counts. A file without one throws here and
-                    ' stays in INBOX.
-                    Dim value As String = node(0).InnerText
+                        doc.Load(fi.FullName)
+                        Dim node As XmlNodeList = doc.GetElementsByTagName("OPERATION")
+                        ' Only the first OPERATION element counts. A file without one throws here and
+                        ' stays in INBOX.
+                        Dim value As String = node(0).InnerText
 
-                    Dim node2 As XmlNodeList = doc.GetElementsByTagName("BATCHID")
-                    Dim batchid As String = node2(0).InnerText
+                        Dim node2 As XmlNodeList = doc.GetElementsByTagName("BATCHID")
+                        Dim batchid As String = node2(0).InnerText
 
-                    ' The match ignores case. Any other value leaves the file in INBOX, where it
-                    ' is read again on every pass.
-                    If value.ToUpper = "SHIP" Then
-                        Dim objBatch As Batch = New Batch
-                        objBatch.connectionstring = str
-                        objBatch.xml = doc
-                        Console.WriteLine("Entered in Ship method for " & batchid)
-                        objBatch.statBatch()
-                        ' The file is moved only after statBatch returns without throwing, so a
-                        ' failed batch stays in INBOX.
-                        System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
-                    ElseIf value.ToUpper = "CANCEL" Then
-                        Dim objBatchCancel As BatchCancel = New BatchCancel
-                        objBatchCancel.connectionstring = str
-                        objBatchCancel.xml = doc
-                        Console.WriteLine("Entered in Cancel method")
-                        objBatchCancel.statBatchCancel()
-                        System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
-                    End If
+                        ' The match ignores case. Any other value leaves the file in INBOX, where it
+                        ' is read again on every pass.
+                        If value.ToUpper = "SHIP" Then
+                            Dim objBatch As Batch = New Batch
+                            objBatch.connectionstring = str
+                            objBatch.xml = doc
+                            Console.WriteLine("Entered in Ship method for " & batchid)
+                            objBatch.statBatch()
+                            ' The file is moved only after statBatch returns without throwing, so a
+                            ' failed batch stays in INBOX.
+                            System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
+                        ElseIf value.ToUpper = "CANCEL" Then
+                            Dim objBatchCancel As BatchCancel = New BatchCancel
+                            objBatchCancel.connectionstring = str
+                            objBatchCancel.xml = doc
+                            Console.WriteLine("Entered in Cancel method")
+                            objBatchCancel.statBatchCancel()
+                            System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
+                        End If
+                    Catch e As Exception
+                        Console.WriteLine("Error in reading xml" & e.Message.ToString)
+                    End Try
                 Next
 
             Catch e As Exception

@@ -135,7 +135,8 @@ Public Class SaveShipment
 
     'Save Items to the ECS
     Public Sub SaveShipment()
-        Console.WriteLine("Conection string in Save method" + connectionstring)
+        ' Only the server is printed, never the credentials in the connection string.
+        Console.WriteLine("Conection string in Save method" + New SqlConnectionStringBuilder(connectionstring).DataSource)
         Dim objcmd As New SqlCommand()
         Dim ds As New DataSet()
         Dim HandlingIds As String = String.Empty
@@ -160,7 +161,7 @@ Public Class SaveShipment
                     ' that lookup failed.
                     cmd.Parameters.AddWithValue("@ID", GetMAXPackID())
                     cmd.Parameters.AddWithValue("@PLANT_ID", PLANT_ID)
-                    cmd.Parameters.AddWithValue("@PACKAGE_WEIGHT", Convert.ToDecimal(TOTAL_WEIGHT) + 1)
+                    cmd.Parameters.AddWithValue("@PACKAGE_WEIGHT", Convert.ToDecimal(TOTAL_WEIGHT))
                     ' Each package holds exactly one unit. A QUANTITY of 3 gives three packages,
                     ' each with TOTAL_QUANTITY 1 and one packing item.
                     cmd.Parameters.AddWithValue("@TOTAL_QUANTITY", 1)
@@ -178,8 +179,7 @@ Public Class SaveShipment
                     cmd.ExecuteNonQuery()
                     ' HandlingUnit carries this package's handling unit into the packing-items
                     ' step that follows, so the two steps must stay in this order. If this call
-                    ' fails, HandlingUnit keeps its value from the previous iteration, or empty on
-                    ' the first one.
+                    ' fails, the packing-items step is skipped for this unit.
                     HandlingUnit = param3.Value.ToString()
                     con.Close()
                     WriteLOG("Handling Unit ID " + HandlingUnit.ToString())
@@ -189,6 +189,7 @@ Public Class SaveShipment
 
             Catch ex As Exception
                 WriteLOG("Exception in saving Package details" + ex.Message.ToString())
+                Continue For
             End Try
 #End Region
 
@@ -243,8 +244,8 @@ Public Class SaveShipment
 
 #Region "Shipment data"
 
-        ' This Catch is empty, so a failure anywhere in the shipment insert or the write-backs
-        ' outside their own Try blocks ends SaveShipment with no log entry.
+        ' A failure anywhere in the shipment insert or the write-backs outside their own Try
+        ' blocks is logged and thrown on to the caller.
         Try
             Using con As New SqlConnection(connectionstring)
                 Dim cmd As New SqlCommand()
@@ -367,7 +368,8 @@ Public Class SaveShipment
                     ' Same implicit conversion as LOGIN_ID: an empty weight becomes "0" here. The
                     ' package step inside the loop has already run Convert.ToDecimal on
                     ' TOTAL_WEIGHT before this default applies, so an empty weight makes that step
-                    ' throw. The throw is logged, and no package is created for that unit.
+                    ' throw. The throw is logged, and no package or packing item is created for that
+                    ' unit.
                     TOTAL_WEIGHT = 0
                 End If
                 cmd.Parameters.AddWithValue("@TOTAL_WEIGHT", Convert.ToDecimal(TOTAL_WEIGHT))
@@ -427,7 +429,7 @@ Public Class SaveShipment
                 cmd.ExecuteNonQuery()
 
                 ' If the procedure leaves the output parameter as DBNull, this cast throws. The
-                ' outer empty Catch then ends the method, and the batch, package, ship request and
+                ' outer Catch then ends the method, and the batch, package, ship request and
                 ' document updates do not run.
                 ECSShippingNo = CType(param.Value, Integer)
 
@@ -571,7 +573,8 @@ Public Class SaveShipment
             End If
 
         Catch ex As Exception
-
+            WriteLOG("Exception in saving Shipment details" + ex.Message.ToString())
+            Throw
         End Try
 #End Region
     End Sub

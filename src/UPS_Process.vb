@@ -52,7 +52,8 @@ Public Class UPS_Process
     ''' </summary>
     Public Sub processUPSRequest()
         ' Every failure ends inside a Try. An exception outside the inner blocks falls to the
-        ' empty outer catch, so the method then returns without updating the row or saving.
+        ' outer catch, which prints it, so the method then returns without updating the row or
+        ' saving.
         Try
             Dim updateStatus As String = ""
             Dim acsxml As String = ""
@@ -425,11 +426,11 @@ Public Class UPS_Process
                 Dim request As HttpWebRequest = WebRequest.Create(shippingurl)
                 request.AllowAutoRedirect = False
                 request.Method = "POST"
-                request.ContentType = "text/xml"
+                request.ContentType = "text/xml; charset=utf-8"
                 Dim requestStream As IO.Stream = request.GetRequestStream()
-                ' Encoding.Default is the machine's ANSI code page, and no charset is declared in
-                ' ContentType. Characters outside that code page are replaced before sending.
-                Dim byteArray As Byte() = Encoding.[Default].GetBytes(updateStatus)
+                ' The body is sent in UTF-8, as ContentType declares, so names and addresses keep
+                ' characters of any language.
+                Dim byteArray As Byte() = Encoding.UTF8.GetBytes(updateStatus)
                 requestStream.Write(byteArray, 0, byteArray.Length)
                 ' The request stream must be closed before GetResponse, otherwise the body is not
                 ' complete when the request is sent.
@@ -458,7 +459,7 @@ Public Class UPS_Process
                     encodedReader.Dispose()
                     Dim doc As New XmlDocument
                     ' A body that is not well-formed XML throws XmlException here. That is not a
-                    ' WebException, so only the outermost catch takes it and nothing is logged.
+                    ' WebException, so only the outermost catch takes it and prints it.
                     doc.LoadXml(data)
                     Console.WriteLine("Got response at ID " & d("ID").ToString & " and delivery number " & d("REQUESTNO").ToString)
                     Try
@@ -516,11 +517,11 @@ Public Class UPS_Process
                             End Using
                             Console.WriteLine("Updated at ID " & d("ID").ToString & " and delivery number " & d("REQUESTNO").ToString)
                         Catch ex As Exception
-
+                            Console.WriteLine("Error in update error status" & ex.Message.ToString)
                         End Try
                     Else
                         ' If the response has no MasterTracking element, the indexer returns
-                        ' Nothing and reading InnerText throws. The outer catch swallows that
+                        ' Nothing and reading InnerText throws. The outer catch prints that
                         ' exception, so the row gets neither a tracking number nor an error, and
                         ' no shipment is saved.
                         UPSTracking = doc.GetElementsByTagName("MasterTracking")(0).InnerText
@@ -809,15 +810,18 @@ Public Class UPS_Process
 
                     End If
                 End If
+                ' A response other than 200 is closed here; a 200 one was closed above.
+                response.Close()
             Catch ex As System.Net.WebException
                 Console.WriteLine("Web exception occured for " & d("ID").ToString & _
                               " and delivery number " & d("REQUESTNO").ToString & " Exception is " & _
                               ex.Message.ToString & " Code is " & CInt(ex.Status))
             End Try
         Catch ex As Exception
+            Console.WriteLine("Exception in UPS request " & ex.Message.ToString)
         End Try
         ' This runs after the outer Try, so it counts every call, whatever the outcome, including
-        ' calls that ended in a swallowed exception.
+        ' calls that ended in an exception.
         responsecount = responsecount + 1
     End Sub
 

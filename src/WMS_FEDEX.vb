@@ -28,8 +28,9 @@ Public Class WMS_FEDEX
         Return SecurityElement.Escape(Convert.ToString(value))
     End Function
     ''' <summary>
-    ''' This method voids TrackingNo through the gateway, then sets the batch row status and cancels
-    ''' the supplier shipment, as WMS_UPS.voidShipment_SOAP does. All failures are swallowed.
+    ''' This method voids TrackingNo through the gateway, then sets the batch row status and, when the
+    ''' void succeeded, cancels the supplier shipment, as WMS_UPS.voidShipment_SOAP does. All failures
+    ''' are swallowed.
     ''' </summary>
     Public Sub voidShipment_SOAP()
         Try
@@ -110,7 +111,8 @@ Public Class WMS_FEDEX
                     con.Close()
                 End Using
 
-                ' As in WMS_UPS, the supplier shipment is cancelled whenever the gateway answers.
+                ' As in WMS_UPS, the supplier shipment is cancelled only when the void succeeded.
+                If error_From_cancelShipment <> "Cancelled" Then Exit Try
                 Using con As New SqlConnection(connectionstring)
                     Dim sqlquery As String = "UPDATE XCARRIER_SUPPLIER_SHIPMENTS SET SHIPMENT_STATUS ='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE=@now, UPDATED_ON=@now WHERE SHIPPING_NUM=@shippingno "
                     con.Open()
@@ -121,6 +123,7 @@ Public Class WMS_FEDEX
                     con.Close()
                 End Using
             End If
+            hrep.Close()
         Catch ex As Exception
 
         End Try

@@ -623,16 +623,16 @@ Public Class WMS_UPS
 
             ' The request goes to the shippingurl field as it is at call time. With redirects off,
             ' a 3xx response comes back with a status other than OK and nothing is stored. A 4xx
-            ' or 5xx response raises a WebException, which the outer catch swallows.
+            ' or 5xx response raises a WebException, which the outer catch prints.
             Dim w As Net.HttpWebRequest = Net.WebRequest.Create(shippingurl)
             w.AllowAutoRedirect = False
             w.Method = "POST"
-            w.ContentType = "text/xml"
+            w.ContentType = "text/xml; charset=utf-8"
 
             Dim stream As Stream = w.GetRequestStream
-            ' Encoding.Default is the machine's ANSI code page, so characters outside it reach the
-            ' gateway in that page's bytes.
-            Dim byteRequest As Byte() = Encoding.Default.GetBytes(xmlRequest)
+            ' The body is sent in UTF-8, as its content type says, so names and addresses keep
+            ' characters of any language.
+            Dim byteRequest As Byte() = Encoding.UTF8.GetBytes(xmlRequest)
             stream.Write(byteRequest, 0, byteRequest.Length)
             stream.Close()
             Dim hrep As HttpWebResponse = Nothing
@@ -642,6 +642,9 @@ Public Class WMS_UPS
                 Dim en As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim sr As StreamReader = New StreamReader(st)
                 Dim response As String = sr.ReadToEnd
+                ' The body is read, so the response is closed here to free its connection.
+                sr.Close()
+                hrep.Close()
 
                 Dim doc As New System.Xml.XmlDocument()
                 ' Non-XML response text throws here. The outer catch then skips the database
@@ -703,15 +706,16 @@ Public Class WMS_UPS
 
                 End Using
             End If
+            hrep.Close()
         Catch ex As Exception
-
+            Console.WriteLine("Error in shipment request for batch " & ubatchid & " " & ex.Message.ToString)
         End Try
 
     End Sub
     ''' <summary>
-    ''' This method voids TrackingNo through the gateway, then sets the batch row status and cancels
-    ''' the supplier shipment. It needs d to have BatchNo, batchno, ID and ECS_SHIPPINGNO. All
-    ''' failures are swallowed.
+    ''' This method voids TrackingNo through the gateway, then sets the batch row status and, when the
+    ''' void succeeded, cancels the supplier shipment. It needs d to have BatchNo, batchno, ID and
+    ''' ECS_SHIPPINGNO. All failures are swallowed.
     ''' </summary>
     Public Sub voidShipment_SOAP()
         Dim service As String = ""
@@ -789,8 +793,8 @@ Public Class WMS_UPS
             xmlreq += "</soap:Body>"
             xmlreq += "</soap:Envelope>"
 
-            ' The void request always goes to this fixed local endpoint, never to shippingurl.
-            Dim w As Net.HttpWebRequest = Net.WebRequest.Create("http://localhost/ECSAPI/Service.asmx")
+            ' The void request goes to the shippingurl field, the batch's gateway.
+            Dim w As Net.HttpWebRequest = Net.WebRequest.Create(shippingurl)
             w.AllowAutoRedirect = False
             w.Method = "POST"
             w.ContentType = "text/xml"
@@ -886,10 +890,10 @@ Public Class WMS_UPS
                 End Using
 
                 Try
+                    ' The supplier shipment is marked cancelled and inactive only when the void
+                    ' succeeded; a refused void leaves it live.
+                    If error_From_cancelShipment <> "Cancelled" Then Exit Try
                     Using con As New SqlConnection(connectionstring)
-                        ' This update does not look at error_From_cancelShipment. Whenever the
-                        ' gateway answers 200 with parseable XML, the supplier shipment is marked
-                        ' cancelled and inactive, even if the void itself reported an error.
                         Dim sqlquery As String = "UPDATE XCARRIER_SUPPLIER_SHIPMENTS SET SHIPMENT_STATUS ='Cancelled',[STATUS_CODE]='CAN',ACTIVE_SHIPMENT=0,SHIP_CANCELLED_DATE='" & Date.Now & "', UPDATED_ON='" & Date.Now & "'" + "  WHERE SHIPPING_NUM=@shippingno "
                         con.Open()
                         Dim cmd As New SqlCommand(sqlquery, con)
@@ -901,6 +905,7 @@ Public Class WMS_UPS
 
                 End Try
             End If
+            hrep.Close()
         Catch ex As Exception
 
         End Try

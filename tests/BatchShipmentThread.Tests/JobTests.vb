@@ -8,15 +8,29 @@ Public Class JobTests
     <Fact>
     Public Sub StartMovesShipAndCancelFilesAndLeavesOthers()
         Using run As New ProgramRun("")
+            ' Files that fail come first: they stay in INBOX, and the files after them are still done.
+            run.Drop("d-none.xml", Nothing, "5001", True, "Open")
+            run.Drop("e-nobatch.xml", "SHIP", Nothing, True, "Open")
+            run.Drop("f-again.xml", "SHIP", "9999", True, "Open", box:="BACKUP")
+            run.Drop("f-again.xml", "SHIP", "9999", True, "Open")
             run.Drop("a-ship.xml", "ship", "5001", True, "Open")
             run.Drop("b-cancel.xml", "CANCEL", "7001", True, "Shipped")
             Assert.True(run.Moved("a-ship.xml"))
             Assert.True(run.Moved("b-cancel.xml"))
             run.Drop("c-void.xml", "VOID", "5001", True, "Open")
-            run.Drop("d-none.xml", Nothing, "5001", True, "Open")
             Threading.Thread.Sleep(3000)
-            Assert.True(run.InFolder("INBOX", "c-void.xml"))
-            Assert.True(run.InFolder("INBOX", "d-none.xml"))
+            For Each name As String In {"c-void.xml", "d-none.xml", "e-nobatch.xml", "f-again.xml"}
+                Assert.True(run.InFolder("INBOX", name))
+            Next
+        End Using
+        ' Without the connection string the batches cannot be done: that is printed, and the files stay.
+        Using run As New ProgramRun("", "<configuration/>")
+            run.Drop("a-ship.xml", "SHIP", "5001", True, "Open")
+            run.Drop("b-cancel.xml", "CANCEL", "7001", True, "Shipped")
+            Threading.Thread.Sleep(3000)
+            Assert.True(run.InFolder("INBOX", "a-ship.xml"))
+            Assert.True(run.InFolder("INBOX", "b-cancel.xml"))
+            Assert.Contains("Error in reading connection string", run.Printed())
         End Using
     End Sub
 
@@ -48,6 +62,7 @@ Public Class JobTests
             Next
             ' Rows of other carriers are passed over.
             Assert.Equal("Open", run.Value("SELECT Status || IFNULL(Tracking_No, '') FROM " & Supplier & " WHERE ID = 3"))
+            Assert.DoesNotContain("Password=", run.Printed())
         End Using
     End Sub
 

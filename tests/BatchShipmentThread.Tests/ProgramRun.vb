@@ -8,7 +8,8 @@ Imports Stubs
 ''' <summary>
 ''' One run of the built program as a user runs it: a working folder with the c:/Shipping folders,
 ''' the stand-ins on a database made from schema.sql and the test's own rows, and
-''' BatchShipmentThread.exe under Mono with MONO_IOMAP=all.
+''' BatchShipmentThread.exe under Mono with MONO_IOMAP=all. The gateway listens on port 8080, which
+''' the batch files name, so a request sent anywhere else is not answered.
 ''' </summary>
 Public Class ProgramRun
     Implements IDisposable
@@ -20,10 +21,12 @@ Public Class ProgramRun
 
     Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "bst-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly sql As SqlServerStandIn
-    Private ReadOnly api As New EcsApiStandIn("http://localhost:80/ECSAPI/")
+    Private ReadOnly api As New EcsApiStandIn("http://localhost:8080/ECSAPI/")
     Private ReadOnly program As Process
+    Private ReadOnly output As New Text.StringBuilder
 
-    Public Sub New(ByVal rows As String)
+    ''' <summary>config, when given, is the program's configuration file in place of the built one.</summary>
+    Public Sub New(ByVal rows As String, Optional ByVal config As String = Nothing)
         For Each box As String In {"INBOX", "BACKUP"}
             Directory.CreateDirectory(Path.Combine(Folder, "c:/Shipping/DORDANOR/SupplierBatchShipRequest", box))
         Next
@@ -35,12 +38,32 @@ Public Class ProgramRun
         sql = New SqlServerStandIn(Path.Combine(Folder, "ecs.db"), 1433)
         sql.Start()
         api.Start()
-        Dim start As New ProcessStartInfo("mono", """" & GetType(BatchShipmentThread.Batch).Assembly.Location & """")
+        Dim exe As String = GetType(BatchShipmentThread.Batch).Assembly.Location
+        If config IsNot Nothing Then
+            exe = Path.Combine(Folder, Path.GetFileName(exe))
+            File.Copy(GetType(BatchShipmentThread.Batch).Assembly.Location, exe)
+            File.WriteAllText(exe & ".config", config)
+        End If
+        Dim start As New ProcessStartInfo("mono", """" & exe & """")
         start.WorkingDirectory = Folder
         start.UseShellExecute = False
+        start.RedirectStandardOutput = True
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         program = Process.Start(start)
+        AddHandler program.OutputDataReceived, Sub(sender, e)
+                                                   SyncLock output
+                                                       output.AppendLine(e.Data)
+                                                   End SyncLock
+                                               End Sub
+        program.BeginOutputReadLine()
     End Sub
+
+    ''' <summary>What the program has printed so far.</summary>
+    Public Function Printed() As String
+        SyncLock output
+            Return output.ToString()
+        End SyncLock
+    End Function
 
     ''' <summary>A batch row with what every job reads; more columns and values may follow.</summary>
     Public Shared Function Row(ByVal table As String, ByVal id As Integer, ByVal batch As String, ByVal carrier As String, ByVal status As String, Optional ByVal more As String = "", Optional ByVal values As String = "") As String
@@ -49,11 +72,12 @@ Public Class ProgramRun
             "','2026-12-15','P100','7',1,4.5,'MAT" & id & "','REF" & id & "','43215','US'" & values & ");"
     End Function
 
-    ''' <summary>Writes a batch file into INBOX; Nothing as operation leaves the element out.</summary>
-    Public Sub Drop(ByVal name As String, ByVal operation As String, ByVal batch As String, ByVal supplier As Boolean, ByVal status As String, Optional ByVal carrier As String = "")
+    ''' <summary>Writes a batch file into INBOX, or the box named; Nothing as operation or batch leaves that element out.</summary>
+    Public Sub Drop(ByVal name As String, ByVal operation As String, ByVal batch As String, ByVal supplier As Boolean, ByVal status As String, Optional ByVal carrier As String = "", Optional ByVal box As String = "INBOX")
         Dim op As String = If(operation Is Nothing, "", "<OPERATION>" & operation & "</OPERATION>")
-        File.WriteAllText(Path.Combine(Folder, "c:/Shipping/DORDANOR/SupplierBatchShipRequest/INBOX", name),
-            "<BATCHREQUEST>" & op & "<BATCHID>SB" & batch & "</BATCHID><PLANTID>P100</PLANTID><SHIPPINGENGINE_URL>http://localhost/ECSAPI/Service.asmx</SHIPPINGENGINE_URL>" &
+        Dim id As String = If(batch Is Nothing, "", "<BATCHID>SB" & batch & "</BATCHID>")
+        File.WriteAllText(Path.Combine(Folder, "c:/Shipping/DORDANOR/SupplierBatchShipRequest", box, name),
+            "<BATCHREQUEST>" & op & id & "<PLANTID>P100</PLANTID><SHIPPINGENGINE_URL>http://localhost:8080/ECSAPI/Service.asmx</SHIPPINGENGINE_URL>" &
             "<ISSUPPIER>" & supplier & "</ISSUPPIER><SUPPLIER_PLANTID>S200</SUPPLIER_PLANTID><AUTOID>" & batch & "</AUTOID><BATCHDESC></BATCHDESC><BATCHSRC></BATCHSRC>" &
             "<CARRIER>" & carrier & "</CARRIER><FROMDATE>2026-12-01</FROMDATE><TODATE>2026-12-31</TODATE><STATUS>" & status & "</STATUS></BATCHREQUEST>")
     End Sub
