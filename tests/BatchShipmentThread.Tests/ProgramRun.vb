@@ -118,7 +118,7 @@ Public Class ProgramRun
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        program.Kill()
+        If Not program.HasExited Then program.Kill()
         program.WaitForExit()
         api.Stop()
         sql.Stop()
