@@ -18,7 +18,7 @@ Module Module1
             str = System.Configuration.ConfigurationManager.ConnectionStrings("xCarrierConnectionString").ConnectionString
 
         Catch ex As Exception
-            Console.WriteLine("Error in reading connection string " & ex.Message.ToString)
+            Console.WriteLine("Error in reading connection string " & ex.Message)
         End Try
 
         notify = New NotifyIcon()
@@ -79,12 +79,12 @@ Module Module1
                             System.IO.File.Move(fi.FullName, di2.FullName & "\" & fi.Name)
                         End If
                     Catch e As Exception
-                        Console.WriteLine("Error in reading xml" & e.Message.ToString)
+                        Console.WriteLine("Error in reading xml" & e.Message)
                     End Try
                 Next
 
             Catch e As Exception
-                Console.WriteLine("Error in reading xml" & e.Message.ToString)
+                Console.WriteLine("Error in reading xml" & e.Message)
             End Try
         End While
 

@@ -182,13 +182,13 @@ Public Class SaveShipment
                     ' fails, the packing-items step is skipped for this unit.
                     HandlingUnit = param3.Value.ToString()
                     con.Close()
-                    WriteLOG("Handling Unit ID " + HandlingUnit.ToString())
+                    WriteLOG("Handling Unit ID " + HandlingUnit)
                     Console.WriteLine("Package details saved and HAndling ID" + HandlingUnit)
 
                 End Using
 
             Catch ex As Exception
-                WriteLOG("Exception in saving Package details" + ex.Message.ToString())
+                WriteLOG("Exception in saving Package details" + ex.Message)
                 Continue For
             End Try
 #End Region
@@ -222,7 +222,7 @@ Public Class SaveShipment
                     cmd.ExecuteNonQuery()
                     con.Close()
                     Console.WriteLine("Done with saving packing items")
-                    WriteLOG("Handling PackingItems Unit ID " + HandlingUnit.ToString())
+                    WriteLOG("Handling PackingItems Unit ID " + HandlingUnit)
                     ' Only units whose packing-items insert succeeded are added, giving a comma
                     ' list such as "A,B,C". The package update later splits on commas, so its
                     ' order must match the order of the tracking numbers in TRACKINGNUMS.
@@ -234,7 +234,7 @@ Public Class SaveShipment
                 End Using
 
             Catch ex As Exception
-                WriteLOG("Exception in saving Package item details" + ex.Message.ToString())
+                WriteLOG("Exception in saving Package item details" + ex.Message)
             End Try
 
 #End Region
@@ -465,7 +465,7 @@ Public Class SaveShipment
                     End Using
 
                 Catch ex As Exception
-                    WriteLOG("Exception in update SupplierBatchshipments" + ex.Message.ToString())
+                    WriteLOG("Exception in update SupplierBatchshipments" + ex.Message)
                 End Try
 #Region "Updating Packages Table"
                 ' One Try covers the whole loop, so a failure on one handling unit stops the
@@ -525,13 +525,13 @@ Public Class SaveShipment
 
                             con.Close()
                             WriteLOG("Updating Track for Handling Id " + strHandlingId)
-                            Console.WriteLine("Updated shipping number " + Convert.ToString(ECSShippingNo) + " into Package master table on ID" + Convert.ToString(strHandlingId))
+                            Console.WriteLine("Updated shipping number " + Convert.ToString(ECSShippingNo) + " into Package master table on ID" + strHandlingId)
                             Console.WriteLine("Packages query" + strSqlUPDATECommand)
                         End Using
                         incrementvalue = incrementvalue + 1
                     Next
                 Catch ex As Exception
-                    WriteLOG("Error in Updating shipping number " + Convert.ToString(ECSShippingNo) + " into Package master table on ID" + Convert.ToString(HandlingUnit))
+                    WriteLOG("Error in Updating shipping number " + Convert.ToString(ECSShippingNo) + " into Package master table on ID" + HandlingUnit)
                 End Try
 
                 'update Shipment Request table
@@ -560,10 +560,10 @@ Public Class SaveShipment
                         cmd.ExecuteNonQuery()
 
                         con.Close()
-                        Console.WriteLine("Updated Tracking number " + Convert.ToString(TRACKING_NUMBER) + " into XCARRIER_SHIPREQUESTMASTER  table on ID" + Convert.ToString(DELIVERY_NUM))
+                        Console.WriteLine("Updated Tracking number " + TRACKING_NUMBER + " into XCARRIER_SHIPREQUESTMASTER  table on ID" + DELIVERY_NUM)
                     End Using
                 Catch ex As Exception
-                    WriteLOG("Error in Updating Tracking number " + Convert.ToString(TRACKING_NUMBER) + " into Package master table on ID" + Convert.ToString(DELIVERY_NUM))
+                    WriteLOG("Error in Updating Tracking number " + TRACKING_NUMBER + " into Package master table on ID" + DELIVERY_NUM)
                 End Try
 #End Region
                 ' Documents are saved only after a shipping number exists, because every document
@@ -573,7 +573,7 @@ Public Class SaveShipment
             End If
 
         Catch ex As Exception
-            WriteLOG("Exception in saving Shipment details" + ex.Message.ToString())
+            WriteLOG("Exception in saving Shipment details" + ex.Message)
             Throw
         End Try
 #End Region
@@ -619,7 +619,7 @@ Public Class SaveShipment
 
         Catch ex As Exception
 
-            WriteLOG("Exception in get Max Id Function " + ex.Message.ToString())
+            WriteLOG("Exception in get Max Id Function " + ex.Message)
 
         End Try
 
@@ -667,7 +667,7 @@ Public Class SaveShipment
                         cmd.ExecuteNonQuery()
 
                         con.Close()
-                        Console.WriteLine("Updated shipping number " + Convert.ToString(ECSShippingNo) + " into Documents table on ID" + Convert.ToString(HandlingUnit))
+                        Console.WriteLine("Updated shipping number " + Convert.ToString(ECSShippingNo) + " into Documents table on ID" + HandlingUnit)
 
                     End Using
 
@@ -709,7 +709,7 @@ Public Class SaveShipment
                         End Using
                     Next
                 Catch ex As Exception
-                    WriteLOG("Error in Updating shipping number " + Convert.ToString(ECSShippingNo) + " into Package master table on ID" + Convert.ToString(HandlingUnit))
+                    WriteLOG("Error in Updating shipping number " + Convert.ToString(ECSShippingNo) + " into Package master table on ID" + HandlingUnit)
                 End Try
 
             Next
@@ -735,7 +735,7 @@ Public Class SaveShipment
             file.Close()
 
         Catch ex As Exception
-            Console.WriteLine("Exception in writing log" + ex.Message.ToString())
+            Console.WriteLine("Exception in writing log" + ex.Message)
         End Try
     End Sub
 

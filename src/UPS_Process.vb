@@ -224,7 +224,7 @@ Public Class UPS_Process
             updateStatus += "<PACKAGES>"
             Try
                 If ds1.Tables(0).Rows.Count > 0 Then
-                    For j As Integer = 0 To Convert.ToInt32(ds1.Tables(0).Rows.Count) - 1
+                    For j As Integer = 0 To ds1.Tables(0).Rows.Count - 1
                         updateStatus += "<ITEMS>"
                         ' Every item line carries SNO 1, however many items there are.
                         updateStatus += "<SNO>1</SNO>"
@@ -517,7 +517,7 @@ Public Class UPS_Process
                             End Using
                             Console.WriteLine("Updated at ID " & d("ID").ToString & " and delivery number " & d("REQUESTNO").ToString)
                         Catch ex As Exception
-                            Console.WriteLine("Error in update error status" & ex.Message.ToString)
+                            Console.WriteLine("Error in update error status" & ex.Message)
                         End Try
                     Else
                         ' If the response has no MasterTracking element, the indexer returns
@@ -568,7 +568,7 @@ Public Class UPS_Process
                         Catch ex As Exception
                             ' A failed status update is only logged. The shipment record below is
                             ' still built and saved.
-                            Console.WriteLine("Error in update shipped status" & ex.Message.ToString)
+                            Console.WriteLine("Error in update shipped status" & ex.Message)
                         End Try
                         ' objSaveShipment is an instance field, and most properties below are set
                         ' only when the column is not DBNull. On a reused instance, a null column
@@ -805,7 +805,7 @@ Public Class UPS_Process
                             objSaveShipment.SaveShipment()
 
                         Catch ex As Exception
-                            Console.WriteLine("exception in Save objects" & ex.Message.ToString)
+                            Console.WriteLine("exception in Save objects" & ex.Message)
                         End Try
 
                     End If
@@ -815,10 +815,10 @@ Public Class UPS_Process
             Catch ex As System.Net.WebException
                 Console.WriteLine("Web exception occured for " & d("ID").ToString & _
                               " and delivery number " & d("REQUESTNO").ToString & " Exception is " & _
-                              ex.Message.ToString & " Code is " & CInt(ex.Status))
+                              ex.Message & " Code is " & CInt(ex.Status))
             End Try
         Catch ex As Exception
-            Console.WriteLine("Exception in UPS request " & ex.Message.ToString)
+            Console.WriteLine("Exception in UPS request " & ex.Message)
         End Try
         ' This runs after the outer Try, so it counts every call, whatever the outcome, including
         ' calls that ended in an exception.

@@ -708,7 +708,7 @@ Public Class WMS_UPS
             End If
             hrep.Close()
         Catch ex As Exception
-            Console.WriteLine("Error in shipment request for batch " & ubatchid & " " & ex.Message.ToString)
+            Console.WriteLine("Error in shipment request for batch " & ubatchid & " " & ex.Message)
         End Try
 
     End Sub
