@@ -137,8 +137,6 @@ Public Class SaveShipment
     Public Sub SaveShipment()
         ' Only the server is printed, never the credentials in the connection string.
         Console.WriteLine("Conection string in Save method" + New SqlConnectionStringBuilder(connectionstring).DataSource)
-        Dim objcmd As New SqlCommand()
-        Dim ds As New DataSet()
         Dim HandlingIds As String = String.Empty
         ' QUANTITY is parsed outside any Try. Non-numeric text throws out of SaveShipment before
         ' anything is written, and "0" skips straight to the shipment insert with no packages.
@@ -586,8 +584,6 @@ Public Class SaveShipment
     Public Function GetMAXPackID() As Integer
         Try
             Using con As New SqlConnection(connectionstring)
-                Dim cmd As New SqlCommand()
-                Dim da As New SqlDataAdapter()
                 Dim strSqlDetailCommand As String = String.Empty
 
                 If (ISSupplier.ToUpper() = "TRUE") Then
@@ -684,7 +680,6 @@ Public Class SaveShipment
                         Using con As New SqlConnection(connectionstring)
                             Dim cmd As New SqlCommand()
 
-                            Dim strSqlUPDATECommand As String = String.Empty
                             Dim strurl As String = childelem.InnerText
                             Dim SQLINSERTCOMMAND As String = String.Empty
                             If (ISSupplier.ToUpper() = "TRUE") Then

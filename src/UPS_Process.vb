@@ -56,7 +56,6 @@ Public Class UPS_Process
         ' saving.
         Try
             Dim updateStatus As String = ""
-            Dim acsxml As String = ""
             Dim recpt_name As String = "1.0"
             Dim strHeight As String = ""
             Dim strWidth As String = ""
@@ -440,8 +439,7 @@ Public Class UPS_Process
                 Catch ex As Exception
 
                 End Try
-                Dim response As HttpWebResponse = Nothing
-                response = request.GetResponse()
+                Dim response As HttpWebResponse = request.GetResponse()
 
                 ' Only status 200 is processed. Because AllowAutoRedirect is False, a redirect
                 ' comes back as an ordinary response and skips everything below without touching
@@ -450,7 +448,6 @@ Public Class UPS_Process
 
                     Dim dataStream As IO.Stream = response.GetResponseStream()
 
-                    Dim utf8Encoding As Encoding = System.Text.Encoding.GetEncoding("utf-8")
                     ' StreamReader reads UTF-8 by default and switches if the body starts with a
                     ' byte-order mark.
                     Dim encodedReader As New StreamReader(dataStream)
@@ -485,7 +482,6 @@ Public Class UPS_Process
                     End Try
                     Dim UPSFreightAmount As String = ""
                     Dim UPSTracking As String = ""
-                    Dim UPSLabels As String = ""
                     Dim UPSError As String = ""
                     ' GetElementsByTagName matches the qualified name, so only an element named
                     ' exactly Error counts, and a prefixed one such as x:Error does not. Any match
@@ -512,7 +508,7 @@ Public Class UPS_Process
                                 cmd.Parameters.AddWithValue("@errordesc", UPSError)
                                 cmd.Parameters.AddWithValue("@batchno", d("batchno").ToString)
                                 cmd.Parameters.AddWithValue("@id", d("ID"))
-                                Dim n As Integer = cmd.ExecuteNonQuery
+                                cmd.ExecuteNonQuery()
                                 con.Close()
                             End Using
                             Console.WriteLine("Updated at ID " & d("ID").ToString & " and delivery number " & d("REQUESTNO").ToString)
@@ -561,7 +557,7 @@ Public Class UPS_Process
                                 cmd.Parameters.AddWithValue("@freight", UPSFreightAmount)
                                 cmd.Parameters.AddWithValue("@batchno", d("batchno").ToString)
                                 cmd.Parameters.AddWithValue("@id", d("ID"))
-                                Dim n As Integer = cmd.ExecuteNonQuery
+                                cmd.ExecuteNonQuery()
                                 con.Close()
                             End Using
                             Console.WriteLine("Updated shipped status")

@@ -635,11 +635,9 @@ Public Class WMS_UPS
             Dim byteRequest As Byte() = Encoding.UTF8.GetBytes(xmlRequest)
             stream.Write(byteRequest, 0, byteRequest.Length)
             stream.Close()
-            Dim hrep As HttpWebResponse = Nothing
-            hrep = w.GetResponse()
+            Dim hrep As HttpWebResponse = w.GetResponse()
             If hrep.StatusCode = HttpStatusCode.OK Then
                 Dim st As Stream = hrep.GetResponseStream
-                Dim en As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim sr As StreamReader = New StreamReader(st)
                 Dim response As String = sr.ReadToEnd
                 ' The body is read, so the response is closed here to free its connection.
@@ -808,11 +806,9 @@ Public Class WMS_UPS
             Catch ex As Exception
 
             End Try
-            Dim hrep As HttpWebResponse = Nothing
-            hrep = w.GetResponse()
+            Dim hrep As HttpWebResponse = w.GetResponse()
             If hrep.StatusCode = HttpStatusCode.OK Then
                 Dim st As Stream = hrep.GetResponseStream
-                Dim en As System.Text.Encoding = System.Text.Encoding.GetEncoding("utf-8")
                 Dim sr As StreamReader = New StreamReader(st)
                 Dim response As String = sr.ReadToEnd
                 ' The whole body is already in response, so closing the response, stream and
@@ -837,8 +833,6 @@ Public Class WMS_UPS
                 End Try
                 Dim doc As New System.Xml.XmlDocument()
                 doc.LoadXml(response)
-                Dim estimationNo As String = ""
-                Dim OrderID As String = ""
                 Dim error_From_cancelShipment As String = ""
                 Try
                     ' An error is recognised only under a namespace-free root named
