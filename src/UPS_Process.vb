@@ -444,7 +444,7 @@ Public Class UPS_Process
                 ' Only status 200 is processed. Because AllowAutoRedirect is False, a redirect
                 ' comes back as an ordinary response and skips everything below without touching
                 ' the row. Statuses that raise a WebException are logged by the catch at the end.
-                If response.StatusCode = 200 Then
+                If response.StatusCode = HttpStatusCode.OK Then
 
                     Dim dataStream As IO.Stream = response.GetResponseStream()
 

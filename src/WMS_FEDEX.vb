@@ -55,7 +55,7 @@ Public Class WMS_FEDEX
             xmlreq += "</strContents1>"
             xmlreq += "<tname>FEDEX_VOID_" & XmlText(fbatchid) & "_" & XmlText(fPLANTID) & ".xml</tname>"
             xmlreq += "<isEncript/>"
-            xmlreq += "<opt1> xmlns=" & Chr(34) & "processRequest" & Chr(34) & "</opt1>"
+            xmlreq += "<opt1> xmlns=" & ControlChars.Quote & "processRequest" & ControlChars.Quote & "</opt1>"
             xmlreq += "<opt2></opt2>"
             xmlreq += "<opt3/>"
             xmlreq += "<opt4/>"

@@ -777,7 +777,7 @@ Public Class WMS_UPS
             ' "SAP_GENERIC_VOID_42_.xml".
             xmlreq += "<tname>SAP_GENERIC_VOID_" & XmlText(d("BatchNo")) & "_" & "" & ".xml</tname>"
             xmlreq += "<isEncript/>"
-            xmlreq += "<opt1> xmlns=" & Chr(34) & "processRequest" & Chr(34) & "</opt1>"
+            xmlreq += "<opt1> xmlns=" & ControlChars.Quote & "processRequest" & ControlChars.Quote & "</opt1>"
             xmlreq += "<opt2></opt2>"
             xmlreq += "<opt3/>"
             xmlreq += "<opt4/>"
