@@ -56,7 +56,7 @@ Public Class UPS_Process
         ' saving.
         Try
             Dim updateStatus As String = ""
-            Dim recpt_name As String = "1.0"
+            Dim strWeight As String = "1.0"
             Dim strHeight As String = ""
             Dim strWidth As String = ""
             Dim strLength As String = ""
@@ -76,8 +76,8 @@ Public Class UPS_Process
                             ' If TOTALWEIGHT is DBNull or not numeric, the catch keeps the default
                             ' "1.0". Otherwise FormatNumber fixes two decimals, so 12.5 becomes
                             ' "12.50".
-                            recpt_name = d("TOTALWEIGHT")
-                            recpt_name = FormatNumber(recpt_name, 2)
+                            strWeight = d("TOTALWEIGHT")
+                            strWeight = FormatNumber(strWeight, 2)
                         Catch ex As Exception
 
                         End Try
